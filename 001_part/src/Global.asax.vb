@@ -83,7 +83,7 @@ Public Class [Global]
                     ((Not (config.ServerSyncs Is Nothing))) Then
                 If xLicense.MasterSync.Enabled Then
 
-                    Dim xServerSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.ServerSyncType.MasterSync)
+                    Dim xServerSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync)
                     If Not (xServerSync Is Nothing) Then
                         If xServerSync.IsBgTask Then
                             Dim ex As New Exception("START MASTER SYNC")
@@ -170,7 +170,7 @@ Public Class [Global]
         Dim config As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(True, 0)
         If Not (config Is Nothing) Then
             If Not (config.ServerSyncs Is Nothing) Then
-                Dim xServerSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.ServerSyncType.MasterSync)
+                Dim xServerSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync)
                 If Not (xServerSync Is Nothing) Then
 
                     ' When IsBgTask is turned off in the config, the job is not rescheduled and
@@ -197,8 +197,8 @@ Public Class [Global]
             Dim xLicense As AutoprovLibs.ServerLicense.Lic = Application("AppVarName_License")
             Dim iDbConnection As Integer = 0
 
-            Dim syncResults As List(Of AutoprovLibs.v2.Structures.Sync.SyncResult) = MasterSync.SyncLicenses(xLicense, config, iDbConnection, HelpersAutoprov.Enums.Sync.RequestType.MasterSync, "")
-            Dim serverSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.ServerSyncType.MasterSync)
+            Dim syncResults As List(Of AutoprovLibs.v2.Structures.Sync.SyncResult) = MasterSync.SyncLicenses(xLicense, config, iDbConnection, HelpersAutoprov.Enums.Sync.RequestType.MasterSync_SyncAllLicenses, "")
+            Dim serverSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync)
             If serverSync.SaveXmlResults Then
                 Dim sDump As String = HelpersObnorelPublic.XML.Converts.IndentXML(HelpersObnorelPublic.Data.GenericToXML(syncResults, "SyncResults"))
                 ' The name carries a timestamp to the second in the form
@@ -223,7 +223,7 @@ Public Class [Global]
         Dim config As AutoprovLibs.v2.Structures.Config = AutoprovLibs.v2.Config.GetConfig(True, 0)
         If Not (config Is Nothing) Then
             If Not (config.ServerSyncs Is Nothing) Then
-                Dim xServerSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.ServerSyncType.MasterSync)
+                Dim xServerSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync)
                 If Not (xServerSync Is Nothing) Then
 
                     If xServerSync.IsBgTask Then
@@ -267,11 +267,20 @@ Public Class [Global]
         Dim xLicense As AutoprovLibs.ServerLicense.Lic = Application("AppVarName_License")
         If Not (xLicense Is Nothing) Then
             Ping_Interface(xLicense)
-            DoBgTask(BgTasks.Ping_Interface, 30, "")
+            DoBgTask(BgTasks.Ping_Interface, 60, "")
         End If
     End Sub
 
     Private Sub Ping_Interface(xLicense As AutoprovLibs.ServerLicense.Lic)
+        ' This server pings its own interface, so it keeps itself awake.
+        Dim interfaceURL As String = xLicense.autoprovURL
+        If Not String.IsNullOrEmpty(interfaceURL) Then
+            If interfaceURL.EndsWith("/") = False Then
+                interfaceURL = interfaceURL & "/"
+            End If
+            Dim xStatus As Net.HttpStatusCode = Net.HttpStatusCode.OK
+            HelpersObnorelPublic.HTTP.ReadFromURL(xStatus, interfaceURL & "svc.aspx?ping", 30)
+        End If
     End Sub
 
 

@@ -228,9 +228,6 @@ Public Class MasterSync
             ' process to TLS 1.1 or 1.2.
             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
 
-            Dim c As New System.Net.WebClient()
-            Dim rr = c.UploadData(url, "POST", tosend)
-
             Dim request = System.Net.WebRequest.Create(url)
             request.Method = "POST"
             request.ContentType = "application/octet-stream"
@@ -239,15 +236,16 @@ Public Class MasterSync
             ' the WebRequest default timeout.
             If requestTimeout > 0 Then request.Timeout = CInt(requestTimeout * 1000)
 
-            Dim requestStream As Stream = request.GetRequestStream()
-
-            requestStream.Write(tosend, 0, tosend.Length)
-            requestStream.Flush()
-            requestStream.Close()
-
             Dim toread() As Byte = Nothing
             Dim response As System.Net.WebResponse = Nothing
             Try
+                ' A server that is down fails here, so it is recorded as a response error too.
+                Dim requestStream As Stream = request.GetRequestStream()
+
+                requestStream.Write(tosend, 0, tosend.Length)
+                requestStream.Flush()
+                requestStream.Close()
+
                 response = request.GetResponse()
             Catch ex As Exception
                 result.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.URL_Response_Error, ex.Message))
