@@ -8,7 +8,7 @@ for project in tests/HelpersAutoprov.Tests/HelpersAutoprov.Tests.csproj tests/Ap
 done
 mkdir -p .run
 ./start.sh > .run/start.log 2>&1 & host=$!
-trap 'kill $host; wait $host' EXIT
+trap 'kill $host; wait $host || true' EXIT
 for i in $(seq 120); do
   curl -sf -o /dev/null "${APP_URL}index.aspx" && break
   kill -0 $host 2>/dev/null || { cat .run/start.log; exit 1; }
