@@ -23,8 +23,8 @@ Public Class HostTests
     End Sub
 
     <Fact>
-    Public Sub Pages_AreAnsweredWithNoCacheHeaders()
-        Using response = GetPage("svc.aspx?ping")
+    Public Sub ResetLicense_IsAnsweredWithNoCacheHeaders()
+        Using response = GetPage("svc.aspx?reset_license")
             Assert.Contains("no-cache", response.Headers("Cache-Control"))
             Assert.Contains("no-store", response.Headers("Cache-Control"))
         End Using
