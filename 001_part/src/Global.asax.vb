@@ -210,6 +210,7 @@ Public Class [Global]
                 End If
                 Dim xException As Exception = Nothing
                 HelpersObnorelPublic.InOut.WriteTextData(fileName, sDump, xException)
+                If xException IsNot Nothing Then HelpersAutoprov.Log.Global(xException, "ERRORS: MasterSync_Licenses()")
             End If
         Catch exError As Exception
             HelpersAutoprov.Log.Global(exError, "ERRORS: MasterSync_Licenses()")
@@ -307,15 +308,17 @@ Public Class [Global]
             bRes = p.Start
 
             Dim StdOutput As System.IO.StreamReader = p.StandardOutput
-            ' Standard output is read to the end before waiting, so a child that fills its output
-            ' pipe cannot block while this method waits for it to exit.
+            ' Standard error is read in the background while standard output is read to the end
+            ' before waiting, so a child that fills either pipe cannot block while this method
+            ' waits for it to exit.
+            Dim StdErrorRead As Threading.Tasks.Task(Of String) = p.StandardError.ReadToEndAsync
             Dim strStdOutput As String = StdOutput.ReadToEnd
 
             StdOutput.Dispose()
             StdOutput.Close()
 
             Dim StdError As System.IO.StreamReader = p.StandardError
-            Dim strStdError As String = StdError.ReadToEnd
+            Dim strStdError As String = StdErrorRead.Result
 
             StdError.Dispose()
             StdError.Close()

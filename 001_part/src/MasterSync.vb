@@ -146,26 +146,6 @@ Public Class MasterSync
                     r.CountLicenseCodesPhoneIDs = logLicenseCodesPhoneIDs
                     r.CountLicenseCodesParams = logLicenseCodesParams
                     r.CountLicenseCodesPhoneIDsDeletes = logPhoneIDsDels
-
-                    Dim ss = config.ServerSyncs.Find(
-                        Function(x)
-                            Return x.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync
-                        End Function)
-                    If ss Is Nothing Then
-                        r.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.MasterSync_Requester_Server_Sync_Config_Section_NOT_FOUND, ""))
-                    Else
-
-                        Dim rt = DateAndTime.Now
-                        ' The MasterSync timestamp is moved to now and saved once per answering
-                        ' server, before the merged rows are written below.
-                        ss.TimeStamp = rt
-
-                        If v2.Config.SaveConfig(config) Then
-                            r.TimeStampUpdatedTo = rt
-                        Else
-                            r.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.MasterSync_CanNOT_Save_config_autoprov_xml, ""))
-                        End If
-                    End If
                 Next
 
                 Dim logCount = 0
@@ -180,6 +160,28 @@ Public Class MasterSync
                 HelpersAutoprov.Queries.Sync.SaveLicenseCodesParams(licenseCodesParams, logCount, 0, logAddedLicenseCodesParams)
                 HelpersAutoprov.Queries.Sync.SaveLicenseCodesPhoneIDs(licenseCodesPhoneIDs, logCount, 0, logAddedLicenseCodesPhoneIDs)
                 HelpersAutoprov.Queries.Sync.DeletePhoneIDs(pidsDel, logCount, logDelPhoneIDs)
+
+                For Each r In result
+                    Dim ss = config.ServerSyncs.Find(
+                        Function(x)
+                            Return x.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync
+                        End Function)
+                    If ss Is Nothing Then
+                        r.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.MasterSync_Requester_Server_Sync_Config_Section_NOT_FOUND, ""))
+                    Else
+
+                        Dim rt = DateAndTime.Now
+                        ' The MasterSync timestamp is moved to now and saved once per answering
+                        ' server, after the merged rows are written above.
+                        ss.TimeStamp = rt
+
+                        If v2.Config.SaveConfig(config) Then
+                            r.TimeStampUpdatedTo = rt
+                        Else
+                            r.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.MasterSync_CanNOT_Save_config_autoprov_xml, ""))
+                        End If
+                    End If
+                Next
             End If
         End If
 
@@ -253,16 +255,26 @@ Public Class MasterSync
 
             If response IsNot Nothing Then
 
-                Dim dataStream As Stream = response.GetResponseStream()
+                Try
+                    Dim dataStream As Stream = response.GetResponseStream()
 
-                Dim binary_reader As New BinaryReader(dataStream)
-                ' Reads as many bytes as the response's ContentLength announces.
-                Dim response_length As Integer = Convert.ToInt32(response.ContentLength)
-                toread = binary_reader.ReadBytes(response_length)
+                    Dim binary_reader As New BinaryReader(dataStream)
+                    ' Reads as many bytes as the response's ContentLength announces, or the whole
+                    ' body when none is announced (-1, as for a chunked reply).
+                    Dim response_length As Integer = Convert.ToInt32(response.ContentLength)
+                    If response_length < 0 Then
+                        Dim body As New MemoryStream
+                        dataStream.CopyTo(body)
+                        toread = body.ToArray()
+                    Else
+                        toread = binary_reader.ReadBytes(response_length)
+                    End If
 
-                binary_reader.Close()
-                dataStream.Close()
-                response.Close()
+                    binary_reader.Close()
+                    dataStream.Close()
+                Finally
+                    response.Close()
+                End Try
             End If
 
             ' A missing or empty body adds Request_Returned_NO_data. After a failed GetResponse
@@ -289,6 +301,7 @@ Public Class MasterSync
                 result.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.Request_Returned_NO_data, ""))
             End If
         Catch ex As Exception
+            result.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.URL_Response_Error, ex.Message))
         End Try
 
         Return result

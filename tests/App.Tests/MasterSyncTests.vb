@@ -148,4 +148,22 @@ Public Class MasterSyncTests
         Assert.Empty(HelpersAutoprov.Queries.Sync.GetLicenses("K0").LicenseCodesPhoneIDs)
         Assert.True(v2.Config.GetConfig(True, 0).ServerSyncs.Single().TimeStamp > T1)
     End Sub
+
+    <Fact>
+    Public Sub SyncLicenses_WhenTheRowsCanNotBeSaved_KeepsTheTimeStamp()
+        Dim answer As New SyncResponse
+        answer.LicenseCodes.Add(Code("G1", "K1", "S", T1))
+        Dim server = Serve(answer, New List(Of SyncRequest))
+        Dim config As New Config
+        config.ServerSyncs.Add(New Config.ServerSync With {.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync, .BgTaskTimerInMinutes = 15, .TimeStamp = T1})
+        v2.Config.SaveConfig(config)
+        ' The database is down when the merged rows are saved.
+        SQL2.ConnectionStrings(0) = "Server=127.0.0.1;Port=" & New Uri(FreeUrl()).Port
+
+        Dim sync As Action = Sub() MasterSync.SyncLicenses(License(True, New ServerLicense.Lic.SyncServer With {.Enabled = True, .SyncServerGUID = "sync-1", .SyncServerURL = server.Prefixes.Single()}), config, 30, HelpersAutoprov.Enums.Sync.RequestType.MasterSync_SyncAllLicenses, "")
+        Assert.ThrowsAny(Of Exception)(sync)
+        server.Stop()
+
+        Assert.Equal(T1, v2.Config.GetConfig(True, 0).ServerSyncs.Single().TimeStamp)
+    End Sub
 End Class
