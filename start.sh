@@ -4,7 +4,7 @@
 # Stopping it ends what it started.
 set -e
 cd "$(dirname "$0")"
-root=$PWD web=$PWD/002_ASP/src run=$PWD/.run
+root=$PWD web=$PWD/App run=$PWD/.run
 PORT=${PORT:-8080} FCGI_PORT=${FCGI_PORT:-9000}
 DB_PORT=$(grep -o 'Port=[0-9]*' "$web/App_Data/config.ini" | cut -d= -f2)
 mkdir -p "$run"

@@ -16,7 +16,7 @@ Public Class HostTests
             Assert.Contains("id=""form1""", New IO.StreamReader(response.GetResponseStream()).ReadToEnd())
         End Using
 
-        Dim log = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../002_ASP/src/App_Data/logs/Global.log"))
+        Dim log = IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../App/App_Data/logs/Global.log"))
         Dim entry = log.Substring(log.IndexOf(agent))
         Assert.Contains("Authorization" & vbTab & "***", entry)
         Assert.DoesNotContain("c2VjcmV0LXRva2Vu", log)
