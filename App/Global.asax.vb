@@ -79,8 +79,7 @@ Public Class [Global]
             ' The license is read from application state after the settings above have been
             ' loaded.
             Dim xLicense As AutoprovLibs.ServerLicense.Lic = HelpersAutoprov.Application.GetApplicationGlobalVariable("AppVarName_License")
-            If ((Not (xLicense.MasterSync Is Nothing))) And
-                    ((Not (config.ServerSyncs Is Nothing))) Then
+            If xLicense.MasterSync IsNot Nothing And config.ServerSyncs IsNot Nothing Then
                 If xLicense.MasterSync.Enabled Then
 
                     Dim xServerSync As AutoprovLibs.v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = HelpersAutoprov.Enums.Sync.ServerSyncType.MasterSync)
@@ -110,8 +109,7 @@ Public Class [Global]
     ''' </summary>
     Private Sub Global_AcquireRequestState(sender As Object, e As EventArgs) Handles Me.AcquireRequestState
         Try
-            Dim SessDbConnectionIndex As Integer = 0
-            Session("SessDbConnectionIndex") = SessDbConnectionIndex
+            Session("SessDbConnectionIndex") = 0
         Catch ex As Exception
         End Try
     End Sub
@@ -126,7 +124,6 @@ Public Class [Global]
         Application("Application_NinjaToolsHelper") = Nothing
         Application("AppVarName_License") = Nothing
         Application.UnLock()
-        Exit Sub
     End Sub
 
 #Region "BG CACHE TASK"
@@ -241,9 +238,9 @@ Public Class [Global]
         HelpersAutoprov.Log.Global(ex, "NO ERRORS: MasterSync_PingBack()")
 
         Dim xLicense As AutoprovLibs.ServerLicense.Lic = HelpersAutoprov.Application.GetApplicationGlobalVariable("AppVarName_License")
-        If (xLicense.MasterSync Is Nothing) = False Then
-            If (xLicense.MasterSync.Enabled) And Not (xLicense.MasterSync.IsMasterSyncServer) Then
-                If (xLicense.MasterSync.SyncServers Is Nothing) = False Then
+        If xLicense.MasterSync IsNot Nothing Then
+            If xLicense.MasterSync.Enabled And Not xLicense.MasterSync.IsMasterSyncServer Then
+                If xLicense.MasterSync.SyncServers IsNot Nothing Then
                     If xLicense.MasterSync.SyncServers IsNot Nothing AndAlso xLicense.MasterSync.SyncServers.Count > 0 Then
                         ' Only the first configured sync server is pinged.
                         Dim syncServerURL As String = xLicense.MasterSync.SyncServers(0).SyncServerURL
@@ -337,7 +334,7 @@ Public Class [Global]
             sb.AppendLine(strStdOutput)
             sb.AppendLine("Standard error:")
             ' An empty standard error is logged as NULL so the section is never blank.
-            sb.AppendLine(CStr(IIf(String.IsNullOrEmpty(strStdError), "NULL", strStdError)))
+            sb.AppendLine(If(String.IsNullOrEmpty(strStdError), "NULL", strStdError))
 
             Dim ex As New Exception(sb.ToString)
             ' Both streams are logged after every run, not only on failure.

@@ -14,8 +14,7 @@ Public Class MasterSync
 
         Dim result As New List(Of v2.Structures.Sync.SyncResult)
 
-        If xLicense.MasterSync Is Nothing OrElse xLicense.MasterSync.Enabled = False Then
-        Else
+        If xLicense.MasterSync IsNot Nothing AndAlso xLicense.MasterSync.Enabled Then
 
             ' This early date stays in place when no MasterSync section exists, and for
             ' single-license requests, which send the license key rather than relying on the date.
@@ -30,7 +29,7 @@ Public Class MasterSync
                     ' Asks for changes from one timer period before the last recorded sync, so the
                     ' windows overlap. For example, a TimeStamp of 10:00 with a 15-minute timer
                     ' gives 9:45.
-                    licensesDateFrom = ss.TimeStamp.AddMinutes(0 - ss.BgTaskTimerInMinutes)
+                    licensesDateFrom = ss.TimeStamp.AddMinutes(-ss.BgTaskTimerInMinutes)
                 End If
             ElseIf requestType = HelpersAutoprov.Enums.Sync.RequestType.MasterSync_SyncOneLicense Then
             End If
@@ -236,7 +235,7 @@ Public Class MasterSync
             request.ContentLength = tosend.Length
             ' requestTimeout is in seconds, so 30 becomes 30000 ms. Zero or a negative value keeps
             ' the WebRequest default timeout.
-            If requestTimeout > 0 Then request.Timeout = CInt(requestTimeout * 1000)
+            If requestTimeout > 0 Then request.Timeout = requestTimeout * 1000
 
             Dim toread() As Byte = Nothing
             Dim response As System.Net.WebResponse = Nothing
@@ -348,11 +347,11 @@ Public Class MasterSync
                     ' the next line throws and the catch reports a fatal deserialization error.
                     Dim syncRequest = HelpersObnorelPublic.Data.DeserializeObject(Of v2.Structures.Sync.SyncRequest)(byteArrayStream, True, xlicense.saltKey)
 
-                    If syncRequest.TargetServer = xlicense.serverGUID = False Then
+                    If syncRequest.TargetServer <> xlicense.serverGUID Then
                         response.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.MasterSync_This_Server_is_NOT_The_Target_Server_of_this_request, ""))
                     End If
 
-                    If syncRequest.RequestType = HelpersAutoprov.Enums.Sync.RequestType.MasterSync_SyncAllLicenses = False And syncRequest.RequestType = HelpersAutoprov.Enums.Sync.RequestType.MasterSync_SyncOneLicense = False Then
+                    If syncRequest.RequestType <> HelpersAutoprov.Enums.Sync.RequestType.MasterSync_SyncAllLicenses And syncRequest.RequestType <> HelpersAutoprov.Enums.Sync.RequestType.MasterSync_SyncOneLicense Then
                         response.Errors.Add(New v2.Structures.Sync.Error(v2.Structures.Sync.ErrorType.MasterSync_Unknown_Request_Type, ""))
                     End If
 

@@ -25,11 +25,11 @@ Public Class SyncServicePage
 
         ' MASTER_SYNC needs this application entry to hold a license; if it is missing, xLicense
         ' is Nothing and reading saltKey in ManageMasterSync throws.
-        Dim xLicense As ServerLicense.Lic = CType(Application("AppVarName_License"), ServerLicense.Lic)
+        Dim xLicense As ServerLicense.Lic = Application("AppVarName_License")
 
         Select Case HelpersAutoprov.Service.GetServiceType
-            Case (AutoprovSharedLibs.Enums.Services.ServiceType.RESET_LICENSE) : HelpersAutoprov.Application.SetApplicationGlobalVariable("AppVarName_License", True)
-            Case (AutoprovSharedLibs.Enums.Services.ServiceType.MASTER_SYNC) : ManageMasterSync(xLicense, Me.Request.InputStream)
+            Case AutoprovSharedLibs.Enums.Services.ServiceType.RESET_LICENSE : HelpersAutoprov.Application.SetApplicationGlobalVariable("AppVarName_License", True)
+            Case AutoprovSharedLibs.Enums.Services.ServiceType.MASTER_SYNC : ManageMasterSync(xLicense, Me.Request.InputStream)
         End Select
 
 
@@ -57,7 +57,7 @@ Public Class SyncServicePage
 
         Dim bData As Byte() = FileToByteArray(xE, "C:\NinjaAutoprovAppData\data.bin")
 
-        Dim xLicense As ServerLicense.Lic = CType(Application("AppVarName_License"), ServerLicense.Lic)
+        Dim xLicense As ServerLicense.Lic = Application("AppVarName_License")
 
         Dim xSyncResponse As Sync.SyncResponse = DeserializeObject(Of Sync.SyncResponse)(bData, True, xLicense.saltKey)
 
