@@ -60,11 +60,11 @@ Public Class index
     ''' </summary>
     Private Sub Contacts_CSV_to_XML()
 
-        Dim c0 As Integer = 0 'Persistent
-        Dim c1 As Integer = 1 'Readonly
-        Dim c3 As Integer = 1 'Expanded
-        Dim c4 As Integer = 0 'Persistent
-        Dim c5 As Integer = 1 'Readonly
+        Dim groupPersistent As Integer = 0
+        Dim groupReadOnly As Integer = 1
+        Dim groupExpanded As Integer = 1
+        Dim contactPersistent As Integer = 0
+        Dim contactReadOnly As Integer = 1
 
 
         Dim cDir As String = "C:\NinjaAutoprovAppData\logs"
@@ -72,20 +72,18 @@ Public Class index
 
         Dim cPath As String = IO.Path.Combine(cDir, cFile)
 
-        Dim cFileP As String = cPath
-
         Dim xE As New System.Exception
 
-        Dim cCSV As String = HelpersObnorelPublic.InOut.FileToString(cFileP, xE)
+        Dim cCSV As String = HelpersObnorelPublic.InOut.FileToString(cPath, xE)
 
         Dim xXML As XmlDocument = HelpersObnorelPublic.XML.XmlBuilder.XmlInitXmlDoc("Contacts")
 
         Dim cDefGrpAttributList As New List(Of XmlNodeAttribute)
         With cDefGrpAttributList
             .Add(New XmlNodeAttribute("ID", "{00000000-0000-0000-0001-000000000001}"))
-            .Add(New XmlNodeAttribute("Persistent", c0.ToString))
-            .Add(New XmlNodeAttribute("ReadOnly", c1.ToString))
-            .Add(New XmlNodeAttribute("Expanded", c3.ToString))
+            .Add(New XmlNodeAttribute("Persistent", groupPersistent.ToString))
+            .Add(New XmlNodeAttribute("ReadOnly", groupReadOnly.ToString))
+            .Add(New XmlNodeAttribute("Expanded", groupExpanded.ToString))
             .Add(New XmlNodeAttribute("Designation", ""))
         End With
         ' Index 1 assumes the new document's root element is its second child node.
@@ -93,37 +91,37 @@ Public Class index
 
         ' Lines are split on Environment.NewLine, so a file with bare line feeds reads as one line
         ' and fails the five-field check.
-        Dim cc() As String = Split(cCSV, Environment.NewLine)
+        Dim lines() As String = Split(cCSV, Environment.NewLine)
 
-        For Each c In cc
-            If Not String.IsNullOrEmpty(c) Then
-                Dim fields = Split(c, ";")
+        For Each line In lines
+            If Not String.IsNullOrEmpty(line) Then
+                Dim fields = Split(line, ";")
 
                 If fields.Length = 5 Then
 
                     Dim fname As String = fields(0)
                     Dim sname As String = fields(1)
-                    Dim pho As String = fields(2)
+                    Dim phone As String = fields(2)
                     Dim mail As String = fields(3)
-                    Dim entit As String = fields(4)
+                    Dim entity As String = fields(4)
 
-                    If Not String.IsNullOrEmpty(pho) Then
+                    If Not String.IsNullOrEmpty(phone) Then
                         ' Only a leading zero is replaced, for example 01701234567 becomes
                         ' +491701234567. Numbers starting with + and empty phones are kept as they
                         ' are.
-                        If pho.StartsWith(CStr(0)) Then
-                            pho = String.Format("+49{0}", pho.Substring(1))
+                        If phone.StartsWith("0") Then
+                            phone = String.Format("+49{0}", phone.Substring(1))
                         End If
                     End If
 
-                    Dim contactPeople As New List(Of XmlNodeAttribute)
-                    With contactPeople
+                    Dim contactAttributes As New List(Of XmlNodeAttribute)
+                    With contactAttributes
                         ' A new ID is made for every contact, so running this twice gives
                         ' different IDs for the same people.
                         .Add(New XmlNodeAttribute("ID", HelpersObnorelPublic.Common.NewGUID_Registry))
-                        .Add(New XmlNodeAttribute("Persistent", c4.ToString))
+                        .Add(New XmlNodeAttribute("Persistent", contactPersistent.ToString))
 
-                        .Add(New XmlNodeAttribute("ReadOnly", c5.ToString))
+                        .Add(New XmlNodeAttribute("ReadOnly", contactReadOnly.ToString))
 
                         .Add(New XmlNodeAttribute("FirstName", fname))
                         .Add(New XmlNodeAttribute("Lastname", sname))
@@ -135,21 +133,21 @@ Public Class index
                         .Add(New XmlNodeAttribute("Zip", ""))
                         .Add(New XmlNodeAttribute("City", ""))
                         .Add(New XmlNodeAttribute("Country", ""))
-                        .Add(New XmlNodeAttribute("SDI", CStr(0)))
-                        .Add(New XmlNodeAttribute("Phone1", pho))
+                        .Add(New XmlNodeAttribute("SDI", "0"))
+                        .Add(New XmlNodeAttribute("Phone1", phone))
                         .Add(New XmlNodeAttribute("Phone2", ""))
                         .Add(New XmlNodeAttribute("Phone3", ""))
                         .Add(New XmlNodeAttribute("Remark", ""))
                     End With
-                    Dim xnContact As XmlNode = XmlAppendNode(xXML, xDefGroupRoot, "ContactItem", contactPeople, "")
+                    Dim xnContact As XmlNode = XmlAppendNode(xXML, xDefGroupRoot, "ContactItem", contactAttributes, "")
 
-                    Dim reg As New List(Of XmlNodeAttribute)
-                    With reg
-                        .Add(New XmlNodeAttribute("Entity", entit))
-                        .Add(New XmlNodeAttribute("AccountSlot", CStr(0)))
-                        .Add(New XmlNodeAttribute("IsPresenceRelevant", CStr(1)))
+                    Dim buddyInfoAttributes As New List(Of XmlNodeAttribute)
+                    With buddyInfoAttributes
+                        .Add(New XmlNodeAttribute("Entity", entity))
+                        .Add(New XmlNodeAttribute("AccountSlot", "0"))
+                        .Add(New XmlNodeAttribute("IsPresenceRelevant", "1"))
                     End With
-                    Dim xNtry As XmlNode = XmlAppendNode(xXML, xnContact, "BuddyInfo", reg, "")
+                    XmlAppendNode(xXML, xnContact, "BuddyInfo", buddyInfoAttributes, "")
 
                 End If
             End If
