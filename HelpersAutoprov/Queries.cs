@@ -1,5 +1,4 @@
 using System;
-using Microsoft.VisualBasic.CompilerServices;
 using HelpersObnorelPublic;
 
 using System.Text;
@@ -20,16 +19,14 @@ namespace HelpersAutoprov
                 strSQL.AppendFormat("SELECT COUNT(*) FROM {0} AS LC, {1} AS LCP", dbTableCodes, dbTablePhoneIds);
                 strSQL.Append(" WHERE LC.LicenseKey = LCP.LicenseKey");
                 strSQL.AppendFormat(" AND LC.SchemeGUID='{0}'", SqlQuote(schemeGUID));
-                // A non-empty previousLICID compares greater than "", so only then is it added as
-                // a third candidate id.
-                if (Operators.CompareString(previousLICID, "", false) > 0)
+                // Only a non-empty previousLICID is added as a third candidate id.
+                if (!string.IsNullOrEmpty(previousLICID))
                     strSQL.AppendFormat(" AND LCP.PhoneId IN ('{0}', '{1}', '{2}')", SqlQuote(LICID), SqlQuote(LICID_Left), SqlQuote(previousLICID));
                 else
                 {
                     strSQL.AppendFormat(" AND LCP.PhoneId IN ('{0}', '{1}')", SqlQuote(LICID), SqlQuote(LICID_Left));
                 }
-                // GetScalar's result is compared to 0 as an object.
-                return Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectGreater(SQL2.GetScalar(strSQL), 0, false);
+                return Convert.ToInt64(SQL2.GetScalar(strSQL)) > 0;
             }
 
             private static string SqlQuote(string value)
